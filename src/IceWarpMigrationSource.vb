@@ -113,7 +113,7 @@ Public Class IceWarpMigrationSource
     Dim NumberOfDomains As Long
     NumberOfDomains = InvokeMethod(IceWarpAPI, "GetDomainCount", Nothing)
 
-    For i As Long = 0 To NumberOfDomains
+    For i As Long = 0 To NumberOfDomains - 1
       Dim DomainName As String
       DomainName = IceWarpAPI.GetDomain(i)
       If DomainAliasExists(PostofficeName, DomainName) Then
@@ -321,9 +321,9 @@ Public Class IceWarpMigrationSource
       If _IceWarpAPI Is Nothing Then
         Dim t As Type
 
-        t = Type.GetTypeFromProgID("MerakCOM.APIObject")
+        t = GetTypeFromProgID("MerakCOM.APIObject")
         If t Is Nothing Then
-          t = Type.GetTypeFromProgID("IceWarpCOM.APIObject")
+          t = GetTypeFromProgID("IceWarpCOM.APIObject")
         End If
 
         If t Is Nothing Then

@@ -174,7 +174,7 @@ Public Class IceWarpMigrationStrategyWorker
         MarkItemIndexDirty(oDestinationFolder)
 
         For Each f As DirectoryInfo In oCurrentSourceFolder.GetDirectories
-            ProcessDirectory(f, sExtension, sDestinationPath, wActivity)
+            ProcessDirectory(f, sExtension, oCurrentDestinationFolder, wActivity)
         Next
 
         MarkFolderIndexDirty(oDestinationFolder)
@@ -297,9 +297,9 @@ Public Class IceWarpMigrationStrategyWorker
             ' Created on first use and then reused; Init runs only at creation.
             If _IceWarpAPI Is Nothing Then
                 'This code gets around a compilation issue and enables the class to load without the IceWarp COM registered.
-                Dim APIObjectType As Type = Type.GetTypeFromProgID("MerakCOM.APIObject")
+                Dim APIObjectType As Type = GetTypeFromProgID("MerakCOM.APIObject")
                 'handle IceWarp post v6
-                If APIObjectType Is Nothing Then APIObjectType = Type.GetTypeFromProgID("IceWarpCOM.APIObject")
+                If APIObjectType Is Nothing Then APIObjectType = GetTypeFromProgID("IceWarpCOM.APIObject")
 
                 ' Reached only when neither ProgID is registered.
                 If APIObjectType Is Nothing Then Throw New Exception("A local IceWarp installation was not detected.")
