@@ -59,16 +59,17 @@ Public Class IceWarpInstallationDirectoryEntry
     End Property
 
     Private Sub BrowseButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BrowseButton.Click
-        Dim bd As New System.Windows.Forms.FolderBrowserDialog
+        Using bd As New System.Windows.Forms.FolderBrowserDialog
 
-        bd.Description = "Select the root folder of the IceWarp installation."
-        bd.SelectedPath = Me.InstallationDirectoryTextBox.Text
-        bd.ShowNewFolderButton = False
+            bd.Description = "Select the root folder of the IceWarp installation."
+            bd.SelectedPath = Me.InstallationDirectoryTextBox.Text
+            bd.ShowNewFolderButton = False
 
-        ' Cancelling leaves the typed path unchanged.
-        If bd.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
-            Me.InstallationDirectoryTextBox.Text = bd.SelectedPath
-        End If
+            ' Cancelling leaves the typed path unchanged.
+            If bd.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+                Me.InstallationDirectoryTextBox.Text = bd.SelectedPath
+            End If
+        End Using
     End Sub
 
     Private Sub RootLayout_Paint( _

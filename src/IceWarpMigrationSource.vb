@@ -157,10 +157,10 @@ Public Class IceWarpMigrationSource
                 ' A failure in this block leaves the mailbox added with only the properties set
                 ' before the failure.
                 Try
-                  ' The empty string GetProperty returns for a missing value makes
-                  ' Convert.ToInt32 throw, which lands in the Catch.
-                  Dim U_MaxBox As Integer = Convert.ToInt32(GetProperty(Account, "U_MaxBox"))
-                  Dim U_MaxBoxSize As Integer = Convert.ToInt32(GetProperty(Account, "U_MaxBoxSize"))
+                  ' Val reads the empty string GetProperty returns for a missing value, or a
+                  ' non-numeric one, as 0.
+                  Dim U_MaxBox As Integer = Val(GetProperty(Account, "U_MaxBox"))
+                  Dim U_MaxBoxSize As Integer = Val(GetProperty(Account, "U_MaxBoxSize"))
 
                   Dim d As Double = U_MaxBoxSize
 
@@ -231,7 +231,7 @@ Public Class IceWarpMigrationSource
                   Dim U_AccountDisabled As String
                   ' A value of 1 disables login only. A value of 2, or a "*" password, disables
                   ' both login and the mailbox.
-                  U_AccountDisabled = Convert.ToInt32(GetProperty(Account, "U_AccountDisabled"))
+                  U_AccountDisabled = Val(GetProperty(Account, "U_AccountDisabled"))
                   If U_AccountDisabled = 1 Then
                     IceWarpMailbox.MailboxLoginEnabled = False
                   End If

@@ -57,11 +57,12 @@ Public Class IceWarpMigrationStrategyWorker
                     End Try
 
                     Dim objDomain As Object = OpenDomain(MailboxOperation.Postoffice)
-                    ' An Integer result is only logged, and execution goes on to OpenAccount
-                    ' either way.
+                    ' An Integer result is an error code: it is logged and ends the migration of
+                    ' this mailbox through the handler below.
                     If objDomain.GetType Is GetType(Integer) Then
                         activityStream.WriteLine(("MigrateMailbox::Error, Domain is a " & objDomain.GetType.FullName))
                         activityStream.WriteLine(("MigrateMailbox::Error, Domain value " & objDomain))
+                        Throw New Exception("MigrateMailbox::Error, could not open the domain " & MailboxOperation.Postoffice)
                     Else
                         activityStream.WriteLine(("MigrateMailbox::Domain is a " & objDomain.GetType.FullName))
                     End If
@@ -122,7 +123,7 @@ Public Class IceWarpMigrationStrategyWorker
                     Catch ex2 As Exception
                     End Try
                     ' The outer Catch receives this and writes it to the event log a second
-                    ' time, under the initialization message.
+                    ' time, after the initialization message.
                     Throw ex
                 End Try
             End Using
@@ -132,7 +133,7 @@ Public Class IceWarpMigrationStrategyWorker
             ' only failures to open the log file.
             Dim sMessage As String = ("MigrateMailbox::An error occurred when initializing the Migration Status Logging to " + sActivityLogFile + " : ")
 
-            LogActivity(sMessage, ex.ToString)
+            LogActivity("MigrateMailbox::Exception/Failure", sMessage & ex.ToString)
             Throw ex
         End Try
     End Sub

@@ -8,7 +8,7 @@ Public Class SourceTests
                 <Account Name="user" U_Type="0" U_Password="pw" U_MaxBox="1" U_MaxBoxSize="500" U_Admin="0" U_DomainAdmin="0" U_Alias="u1;;user" U_AccountDisabled="0" U_UseRemoteAddress="0"/>
                 <Account Name="locked" U_Type="0" U_Password="*" U_MaxBox="0" U_MaxBoxSize="500" U_Admin="1" U_DomainAdmin="0" U_AccountDisabled="0" U_UseRemoteAddress="0"/>
                 <Account Name="boss" U_Type="0" U_Password="pw" U_MaxBox="0" U_MaxBoxSize="0" U_Admin="1" U_DomainAdmin="1" U_AccountDisabled="1" U_UseRemoteAddress="0"/>
-                <Account Name="noquota" U_Type="0" U_Password="pw"/>
+                <Account Name="noquota" U_Type="0" U_Password="*"/>
                 <Account Name="nopass" U_Type="0" U_Password=""/>
                 <Account Name="list" U_Type="1" U_Password="pw"/>
                 <Account Name="bad:name" U_Type="0" U_Password="pw"/>
@@ -59,8 +59,7 @@ Public Class SourceTests
         Assert.NotEmpty(Locked.Password)
         Assert.Equal({-1.0, "SYSADMIN", False, False}, {Locked.DiskQuota, Locked.MailboxType, Locked.MailboxLoginEnabled, Locked.MailboxEnabled})
         Assert.Equal({"ADMIN", False, True}, {Boss.MailboxType, Boss.MailboxLoginEnabled, Boss.MailboxEnabled})
-        Assert.Equal("noquota@x.com", NoQuota.EmailAddress)
-        Assert.Null(NoQuota.MailboxType)
+        Assert.Equal({-1.0, "USER", False, False}, {NoQuota.DiskQuota, NoQuota.MailboxType, NoQuota.MailboxLoginEnabled, NoQuota.MailboxEnabled})
     End Sub
 
     <Fact>
