@@ -6,9 +6,9 @@ Public Class IceWarpInstallationDirectoryEntry
 
         ' This instance only supplies the default path; OnPageAdvance writes to the wizard's
         ' source instead.
-        Dim igs As IceWarpMigrationSource = New IceWarpMigrationSource
+        Dim DefaultSource As IceWarpMigrationSource = New IceWarpMigrationSource
 
-        InstallationDirectoryTextBox.Text = igs.GetDefaultIceWarpPath
+        InstallationDirectoryTextBox.Text = DefaultSource.GetDefaultIceWarpPath
     End Sub
 
     Public Overrides ReadOnly Property Title() As String
@@ -46,9 +46,9 @@ Public Class IceWarpInstallationDirectoryEntry
     Public Overrides Sub OnPageAdvance()
         ' Expects the wizard's source to be an IceWarpMigrationSource; any other type fails this
         ' conversion.
-        Dim imds As IceWarpMigrationSource = Data.WizardSource.Source
+        Dim WizardSource As IceWarpMigrationSource = Data.WizardSource.Source
 
-        imds.IceWarpInstallationDirectory = New System.IO.DirectoryInfo(Me.InstallationDirectoryTextBox.Text)
+        WizardSource.IceWarpInstallationDirectory = New System.IO.DirectoryInfo(Me.InstallationDirectoryTextBox.Text)
 
     End Sub
 
@@ -59,15 +59,15 @@ Public Class IceWarpInstallationDirectoryEntry
     End Property
 
     Private Sub BrowseButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BrowseButton.Click
-        Using bd As New System.Windows.Forms.FolderBrowserDialog
+        Using BrowseDialog As New System.Windows.Forms.FolderBrowserDialog
 
-            bd.Description = "Select the root folder of the IceWarp installation."
-            bd.SelectedPath = Me.InstallationDirectoryTextBox.Text
-            bd.ShowNewFolderButton = False
+            BrowseDialog.Description = "Select the root folder of the IceWarp installation."
+            BrowseDialog.SelectedPath = Me.InstallationDirectoryTextBox.Text
+            BrowseDialog.ShowNewFolderButton = False
 
             ' Cancelling leaves the typed path unchanged.
-            If bd.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
-                Me.InstallationDirectoryTextBox.Text = bd.SelectedPath
+            If BrowseDialog.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+                Me.InstallationDirectoryTextBox.Text = BrowseDialog.SelectedPath
             End If
         End Using
     End Sub

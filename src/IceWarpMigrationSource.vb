@@ -83,11 +83,11 @@ Public Class IceWarpMigrationSource
 
     ' The alias is opened as a domain record. It counts as an alias only when D_Type is 2 and
     ' D_DomainValue names domainName.
-    Dim alias1 As Object = OpenDomain(aliasName)
+    Dim AliasDomain As Object = OpenDomain(aliasName)
 
-    Dim IsAliasType As Boolean = Convert.ToInt32(alias1.GetProperty("D_Type")) = 2
+    Dim IsAliasType As Boolean = Convert.ToInt32(AliasDomain.GetProperty("D_Type")) = 2
     ' The comparison ignores case, so "Example.com" matches "example.com".
-    Dim HasDomainName As Boolean = String.Compare(Convert.ToString(alias1.GetProperty("D_DomainValue")), domainName, True) = 0
+    Dim HasDomainName As Boolean = String.Compare(Convert.ToString(AliasDomain.GetProperty("D_DomainValue")), domainName, True) = 0
 
     Return IsAliasType And HasDomainName
 
@@ -162,14 +162,12 @@ Public Class IceWarpMigrationSource
                   Dim U_MaxBox As Integer = Val(GetProperty(Account, "U_MaxBox"))
                   Dim U_MaxBoxSize As Integer = Val(GetProperty(Account, "U_MaxBoxSize"))
 
-                  Dim d As Double = U_MaxBoxSize
-
                   ' A U_MaxBox of 0 maps to -1. Otherwise U_MaxBoxSize is used unchanged. For
                   ' example, 0 and 500 gives -1, and 1 and 500 gives 500.
                   If U_MaxBox = 0 Then
                     IceWarpMailbox.DiskQuota = -1
                   Else
-                    IceWarpMailbox.DiskQuota = d
+                    IceWarpMailbox.DiskQuota = U_MaxBoxSize
                   End If
 
                   ' The checks below override in order, so an account with both U_Admin and
@@ -373,9 +371,9 @@ Public Class IceWarpMigrationSource
   ''' </summary>
   Private Function GetProperty(ByVal o As Object, ByVal PropertyName As String) As String
     Dim PropertyValue As String = String.Empty
-    Dim Property1 As Object = InvokeMethod(o, "GetProperty", New Object() {PropertyName})
-    If Property1 IsNot Nothing Then
-      PropertyValue = Property1
+    Dim Value As Object = InvokeMethod(o, "GetProperty", New Object() {PropertyName})
+    If Value IsNot Nothing Then
+      PropertyValue = Value
     End If
 
     Return PropertyValue.Trim
