@@ -19,12 +19,12 @@ Public Class IceWarpMigrationStrategyWorker
     Private _StrategyConfiguration As IceWarpMigrationStrategy
 
     ''' <summary>
-    ''' sSubject is used as the event source name. Any failure, such as a source that cannot be
+    ''' sSource is used as the event source name. Any failure, such as a source that cannot be
     ''' registered, is swallowed so that logging never hides the exception being reported.
     ''' </summary>
-    Private Sub LogActivity(ByVal sSubject As String, ByVal sMessage As String)
+    Private Sub LogActivity(ByVal sSource As String, ByVal sMessage As String)
         Try
-            System.Diagnostics.EventLog.WriteEntry(sSubject, sMessage)
+            System.Diagnostics.EventLog.WriteEntry(sSource, sMessage)
         Catch ex As Exception
         End Try
     End Sub
@@ -53,24 +53,24 @@ Public Class IceWarpMigrationStrategyWorker
                         ' A failed progress reset is logged and does not stop the migration.
                         ResetProgress()
                     Catch ex As Exception
-                        activityStream.WriteLine(("MigrateMailbox:: ResetProgress raised an exception:" & ex.ToString))
+                        activityStream.WriteLine("MigrateMailbox:: ResetProgress raised an exception:" & ex.ToString)
                     End Try
 
                     Dim objDomain As Object = OpenDomain(MailboxOperation.Postoffice)
                     ' An Integer result is an error code: it is logged and ends the migration of
                     ' this mailbox through the handler below.
                     If objDomain.GetType Is GetType(Integer) Then
-                        activityStream.WriteLine(("MigrateMailbox::Error, Domain is a " & objDomain.GetType.FullName))
-                        activityStream.WriteLine(("MigrateMailbox::Error, Domain value " & objDomain))
+                        activityStream.WriteLine("MigrateMailbox::Error, Domain is a " & objDomain.GetType.FullName)
+                        activityStream.WriteLine("MigrateMailbox::Error, Domain value " & objDomain)
                         Throw New Exception("MigrateMailbox::Error, could not open the domain " & MailboxOperation.Postoffice)
                     Else
-                        activityStream.WriteLine(("MigrateMailbox::Domain is a " & objDomain.GetType.FullName))
+                        activityStream.WriteLine("MigrateMailbox::Domain is a " & objDomain.GetType.FullName)
                     End If
 
-                    Dim objmailbox As Object = OpenAccount(objDomain, MailboxOperation.Mailbox)
+                    Dim objMailbox As Object = OpenAccount(objDomain, MailboxOperation.Mailbox)
                     ' Returns without throwing, so the caller sees a normal completion; only
                     ' the activity log records the cause.
-                    If (objmailbox Is Nothing) Then
+                    If (objMailbox Is Nothing) Then
                         activityStream.WriteLine("Could not open the mailbox")
                         Return
                     End If
@@ -78,7 +78,7 @@ Public Class IceWarpMigrationStrategyWorker
                     Dim UMailboxPath As String = ""
                     ' A failed read is logged, and the fallback path below is used instead.
                     Try
-                        UMailboxPath = GetProperty(objmailbox, "U_MailboxPath")
+                        UMailboxPath = GetProperty(objMailbox, "U_MailboxPath")
                     Catch ex As Exception
                         activityStream.WriteLine("MigrateMailbox::Failed to get property U_MailboxPath. Error " & ex.Message)
                     End Try
@@ -91,7 +91,7 @@ Public Class IceWarpMigrationStrategyWorker
 
                     ' Unlike U_MailboxPath, a failure here is not caught locally and ends the
                     ' migration through the handler below.
-                    Dim UAccountType As String = GetProperty(objmailbox, "U_AccountType")
+                    Dim UAccountType As String = GetProperty(objMailbox, "U_AccountType")
                     Dim oMailboxFolder As DirectoryInfo
                     ' A missing source directory ends this mailbox with a log line only; no
                     ' exception is raised.
@@ -118,8 +118,8 @@ Public Class IceWarpMigrationStrategyWorker
                     ' Logging failures are swallowed so that the original exception is the one
                     ' rethrown.
                     Try
-                        activityStream.WriteLine(("MigrateMailbox::Exception/Failure: " + ex.ToString))
-                        LogActivity(("MigrateMailbox::Exception/Failure"), ex.ToString)
+                        activityStream.WriteLine("MigrateMailbox::Exception/Failure: " + ex.ToString)
+                        LogActivity("MigrateMailbox::Exception/Failure", ex.ToString)
                     Catch ex2 As Exception
                     End Try
                     ' The outer Catch receives this and writes it to the event log a second
@@ -131,7 +131,7 @@ Public Class IceWarpMigrationStrategyWorker
 
             ' This handler also receives every exception rethrown from the inner block, not
             ' only failures to open the log file.
-            Dim sMessage As String = ("MigrateMailbox::An error occurred when initializing the Migration Status Logging to " + sActivityLogFile + " : ")
+            Dim sMessage As String = "MigrateMailbox::An error occurred when initializing the Migration Status Logging to " + sActivityLogFile + " : "
 
             LogActivity("MigrateMailbox::Exception/Failure", sMessage & ex.ToString)
             Throw ex
@@ -143,12 +143,11 @@ Public Class IceWarpMigrationStrategyWorker
     End Sub
 
     Private Sub ProcessDirectory(ByVal oCurrentSourceFolder As DirectoryInfo, ByVal sExtension As String, ByVal sDestinationPath As String, ByVal wActivity As StreamWriter)
-        Dim oCurrentDestinationFolder As String = Path.Combine(sDestinationPath, oCurrentSourceFolder.Name)
-        Dim iFileCount As Long = 0
+        Dim sCurrentDestinationFolder As String = Path.Combine(sDestinationPath, oCurrentSourceFolder.Name)
 
         ' Does nothing if the folder already exists, so a rerun merges into it.
-        Directory.CreateDirectory(oCurrentDestinationFolder)
-        wActivity.WriteLine("Copying emails from " + oCurrentSourceFolder.FullName + " to " + oCurrentDestinationFolder)
+        Directory.CreateDirectory(sCurrentDestinationFolder)
+        wActivity.WriteLine("Copying emails from " + oCurrentSourceFolder.FullName + " to " + sCurrentDestinationFolder)
 
         For Each oFile As FileInfo In oCurrentSourceFolder.GetFiles(sExtension)
             Dim sFile As String
@@ -157,7 +156,7 @@ Public Class IceWarpMigrationStrategyWorker
             ' has no hyphens). The source name is not kept, so a rerun copies the same
             ' messages again under new names.
             sFile = String.Format("{0}.{1}", Guid.NewGuid().ToString("N").ToUpper(), "MAI")
-            sSourceDestinationFile = Path.Combine(oCurrentDestinationFolder, sFile)
+            sSourceDestinationFile = Path.Combine(sCurrentDestinationFolder, sFile)
             Try
                 ' Without overwrite, CopyTo throws if the name exists. Each failure is logged
                 ' and the loop moves on to the next file.
@@ -169,13 +168,13 @@ Public Class IceWarpMigrationStrategyWorker
             End Try
         Next
 
-        Dim oDestinationFolder As DirectoryInfo = New DirectoryInfo(oCurrentDestinationFolder)
+        Dim oDestinationFolder As DirectoryInfo = New DirectoryInfo(sCurrentDestinationFolder)
         ' The item index is flagged once this folder's own files are copied. The folder index
         ' is flagged only after every subfolder has been processed.
         MarkItemIndexDirty(oDestinationFolder)
 
         For Each f As DirectoryInfo In oCurrentSourceFolder.GetDirectories
-            ProcessDirectory(f, sExtension, oCurrentDestinationFolder, wActivity)
+            ProcessDirectory(f, sExtension, sCurrentDestinationFolder, wActivity)
         Next
 
         MarkFolderIndexDirty(oDestinationFolder)
@@ -186,17 +185,14 @@ Public Class IceWarpMigrationStrategyWorker
     ''' callers handle the subfolders.
     ''' </summary>
     Private Sub ProcessRootDirectory(ByVal oCurrentSourceFolder As DirectoryInfo, ByVal sExtension As String, ByVal sDestinationPath As String, ByVal wActivity As StreamWriter)
-        Dim oCurrentDestinationFolder As String = sDestinationPath
-        Dim iFileCount As Long = 0
-
-        Directory.CreateDirectory(oCurrentDestinationFolder)
-        wActivity.WriteLine("Copying emails from " + oCurrentSourceFolder.FullName + " to " + oCurrentDestinationFolder)
+        Directory.CreateDirectory(sDestinationPath)
+        wActivity.WriteLine("Copying emails from " + oCurrentSourceFolder.FullName + " to " + sDestinationPath)
 
         For Each oFile As FileInfo In oCurrentSourceFolder.GetFiles(sExtension)
             Dim sFile As String
             Dim sSourceDestinationFile As String
             sFile = String.Format("{0}.{1}", Guid.NewGuid().ToString("N").ToUpper(), "MAI")
-            sSourceDestinationFile = Path.Combine(oCurrentDestinationFolder, sFile)
+            sSourceDestinationFile = Path.Combine(sDestinationPath, sFile)
 
             Try
                 oFile.CopyTo(sSourceDestinationFile)
@@ -207,40 +203,40 @@ Public Class IceWarpMigrationStrategyWorker
             End Try
         Next
 
-        Dim oDestinationFolder As DirectoryInfo = New DirectoryInfo(oCurrentDestinationFolder)
+        Dim oDestinationFolder As DirectoryInfo = New DirectoryInfo(sDestinationPath)
         MarkItemIndexDirty(oDestinationFolder)
         MarkFolderIndexDirty(oDestinationFolder)
     End Sub
 
     Private Sub MigratePOPMailbox(ByVal oPath As DirectoryInfo, ByVal wActivity As StreamWriter)
         Dim oSubFolders As DirectoryInfo() = oPath.GetDirectories()
-        Dim oMEMailboxPath As String = CylaTiaConfiguration.GetMailboxDirectory(Me.Postoffice, Me.Mailbox).FullName
+        Dim sCylaTiaMailboxPath As String = CylaTiaConfiguration.GetMailboxDirectory(Me.Postoffice, Me.Mailbox).FullName
 
         ' Files lying directly in the account folder go to the destination inbox. Each
         ' subfolder becomes a top-level destination folder of the same name.
-        ProcessRootDirectory(oPath, ("*.tmp"), oMEMailboxPath + "\inbox", wActivity)
+        ProcessRootDirectory(oPath, "*.tmp", sCylaTiaMailboxPath + "\inbox", wActivity)
         For Each oFolder As DirectoryInfo In oSubFolders
-            ProcessDirectory(oFolder, "*.tmp", oMEMailboxPath, wActivity)
+            ProcessDirectory(oFolder, "*.tmp", sCylaTiaMailboxPath, wActivity)
         Next
     End Sub
 
     Private Sub MigrateIMAPMailbox(ByVal oPath As DirectoryInfo, ByVal wActivity As StreamWriter)
         Dim oSubFolders As DirectoryInfo() = oPath.GetDirectories()
-        Dim oMEMailboxPath As String = CylaTiaConfiguration.GetMailboxDirectory(Me.Postoffice, Me.Mailbox).FullName
+        Dim sCylaTiaMailboxPath As String = CylaTiaConfiguration.GetMailboxDirectory(Me.Postoffice, Me.Mailbox).FullName
 
-        ProcessRootDirectory(oPath, ("*.tmp"), oMEMailboxPath + "\inbox", wActivity)
+        ProcessRootDirectory(oPath, "*.tmp", sCylaTiaMailboxPath + "\inbox", wActivity)
         For Each oFolder As DirectoryInfo In oSubFolders
             ' Subfolders take *.imap files here, where the POP3 route takes *.tmp.
-            ProcessDirectory(oFolder, "*.imap", oMEMailboxPath, wActivity)
+            ProcessDirectory(oFolder, "*.imap", sCylaTiaMailboxPath, wActivity)
         Next
     End Sub
 
     Public Shared Sub MarkFolderIndexDirty(ByVal DirtyFolder As DirectoryInfo)
-        CylaTia.Migration.IceWarp.IceWarpMigrationStrategyWorker.MarkIndexDirty(DirtyFolder, "_folder.dty")
+        MarkIndexDirty(DirtyFolder, "_folder.dty")
     End Sub
 
     Public Shared Sub MarkItemIndexDirty(ByVal DirtyFolder As DirectoryInfo)
-        CylaTia.Migration.IceWarp.IceWarpMigrationStrategyWorker.MarkIndexDirty(DirtyFolder, "_change.dty")
+        MarkIndexDirty(DirtyFolder, "_change.dty")
     End Sub
 
     ''' <summary>
