@@ -47,11 +47,7 @@ Public Class IceWarpMigrationStrategy
   ''' Adds no checks of its own, so any IceWarpPath, including an empty one, passes here.
   ''' </summary>
   Protected Overrides Function ValidateStrategySpecificConfiguration(ByRef ErrorDescription As String) As Boolean
-    Dim Result As Boolean = True
-
-    Result = MyBase.ValidateStrategySpecificConfiguration(ErrorDescription)
-
-    Return Result
+    Return MyBase.ValidateStrategySpecificConfiguration(ErrorDescription)
   End Function
 
   Protected Overrides Sub CopyConfiguration(ByVal Target As MigrationStrategy)
